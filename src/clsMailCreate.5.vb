@@ -521,11 +521,11 @@ Partial Public Class clsMailCreate
                             Select Case retValue
                                 Case "種別"
                                     Select Case CInt(.Item(retValue))
-                                        Case SYUBETU_MANSION, _
-                                             SYUBETU_KODATE, _
-                                             SYUBETU_TOCHI, _
-                                             SYUBETU_FUDOUSAN, _
-                                             SYUBETU_KASI_KASIOHUISU
+                                        Case S_MANSYON, _
+                                             S_KODATE, _
+                                             S_TOCHI, _
+                                             S_ZENBU, _
+                                             S_ICHIBU
 
                                             ' Only these kinds are looked up in B_種別マスタ. If no
                                             ' master row matches, the key is replaced by an empty

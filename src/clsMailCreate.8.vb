@@ -17,6 +17,28 @@ Partial Public Class clsMailCreate
         PhOnly = 5
         ErrCellular = 6
     End Enum
+    Private Enum SENDMAIL_TYPE
+        TYPE_PC = 0
+        TYPE_PH = 1
+    End Enum
+    Private Enum SENDMAIL_HTML
+        TYPE_TEXT = 0
+        TYPE_HTML = 1
+    End Enum
+    Private Enum SENDMAIL_CATEGORY
+        CATEGORY_SEIYAKU = 1
+        CATEGORY_SYOUDAN = 2
+        CATEGORY_URIDOME = 3
+        CATEGORY_KAKAKU_HENKOU = 4
+    End Enum
+    Private Const SEND_PC As Integer = 0
+    Private Const SEND_MOBILE As Integer = 1
+    Private Const MAIL_SEND_CUSTOMER As Integer = 0
+    Private Const MAIL_SEND_STATION As Integer = 1
+    Private Const BukkenNoDisp As Integer = 0
+    Private Const MAIL_USE As Integer = 1
+    Private Const ATTESTMODE_DENNAI As Integer = 1
+    Private Const DELETE_ARG As Integer = 1
     Private Enum FIXED_KEY_INDEX
         ''' <summary>
         ''' Starting at -1 makes the first key 0. KEY_INDEX_MIDDLE and KEY_INDEX_END are boundary
