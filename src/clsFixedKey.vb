@@ -924,7 +924,7 @@ Public Class clsFixedKey
                     ' separator as "/" whatever the regional settings.
                     strNewDate = DateAdd("d", -1 * (cIniString.Config.NewUpDate - 1), Date.Now).ToString("yy/MM/dd", CultureInfo.InvariantCulture)
                     strNo = Date.Now.ToString("yy/MM/dd", CultureInfo.InvariantCulture)
-                    strSQL = "SELECT 物件番号 FROM B_物件 WHERE 登録日>='" & strNewDate & "' AND 登録日<='" & strNo & "' AND 物件分類=0"
+                    strSQL = "B_物件 WHERE 登録日>='" & strNewDate & "' AND 登録日<='" & strNo & "' AND 物件分類=0"
                 Case FIXED_KEY_INDEX.KEY_INDEX_MEMBER_COUNT
                     strSQL = "B_物件 WHERE 公開オプション = 2"
                 Case Else

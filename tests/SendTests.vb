@@ -5,6 +5,7 @@ Public Class SendTests
     <Fact>
     Public Sub ListingMailReachesEachCustomerAndIsRecorded()
         Lay()
+        Ini("nameB_SysMail.ini", SysMail().Replace("AutoReturn=75", "AutoReturn=30"))
         Assert.True(Send())
 
         Dim Pc = Assert.Single(Mails("taro@example.jp"))
@@ -13,6 +14,7 @@ Public Class SendTests
         Assert.Contains("bcc@example.jp", Pc.Headers("X-RcptTo"))
         Assert.Equal("info@example.jp", Pc.Headers("Disposition-Notification-To"))
         Assert.StartsWith("山田太郎様" & vbLf & "山田不動産です。" & vbLf & "【ご希望条件】", Pc.TextBody)
+        Assert.Contains(vbLf & New String("-"c, 30) & vbLf & New String("-"c, 10) & vbLf, Pc.TextBody)
         Assert.True(Pc.TextBody.IndexOf("グリーンハイツ") < Pc.TextBody.IndexOf("緑町の家"))
         Assert.EndsWith("山田不動産 TEL 03-1111-2222", Pc.TextBody.TrimEnd())
         Assert.Contains("<TD>マンション</TD><TD>2500万円</TD>", Pc.HtmlBody)
