@@ -133,7 +133,7 @@ Partial Public Class clsMailCreate : Implements IDisposable
 
                                         ' The day is not compared with the month length here; only
                                         ' the range test before saving limits it.
-                                        strShedSet = strMonth & "/" & Format(rsRule("指定日").ToString, "00")
+                                        strShedSet = strMonth & "/" & Format(rsRule("指定日"), "00")
 
                                     Case 2  '固定項目
 

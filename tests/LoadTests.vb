@@ -40,7 +40,7 @@ Public Class LoadTests
         Assert.Equal("物件情報変更のお知らせ", cHinagata.Hinagatas.NotNormalSubject)
         Assert.Equal("【価格変更】", cHinagata.Hinagatas.ExpKakakuHenkou)
         Assert.Equal(2, cHinagata.Hinagatas.ExpSeiyakuPos)
-        Assert.StartsWith("----", cHinagata.TextTemplates.Matching_c)
+        Assert.StartsWith(vbCrLf & "----", cHinagata.TextTemplates.Matching_c)
 
         Exec("DELETE FROM 雛形署名マスタ WHERE 番号 = 6")
         Assert.False(New clsHinagata With {.cLog = cIniString.cLog, .cIniString = cIniString}.Initialize())
