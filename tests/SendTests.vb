@@ -36,13 +36,14 @@ Public Class SendTests
     <Fact>
     Public Sub ResultFilesSortCustomersByOutcome()
         Lay()
-        Exec("UPDATE 顧客マスタ SET 携帯Email = 'taro@@mobile' WHERE 顧客番号 = 1; UPDATE 顧客マスタ SET Email = 'hanako@@example' WHERE 顧客番号 = 2")
+        Exec("UPDATE 顧客マスタ SET Email = 'taro@@example' WHERE 顧客番号 = 1; UPDATE 顧客マスタ SET 携帯Email = 'hanako@@mobile', 携帯送信 = 1 WHERE 顧客番号 = 2")
         Assert.True(Send())
 
-        Assert.Single(Mails("taro@example.jp"))
+        Assert.Empty(Mails("taro@mobile.example.jp"))
+        Assert.Single(Mails("hanako@example.jp"))
         Assert.Equal("顧客番号[3]氏名[佐藤次郎]", Section("【メールアドレス無】"))
-        Assert.Equal("顧客番号[2]氏名[鈴木花子]", Section("【帯送信失敗】"))
-        Assert.Equal("顧客番号[1]氏名[山田太郎]", Section("【携帯のみ帯送信失敗】"))
+        Assert.Equal("顧客番号[1]氏名[山田太郎]", Section("【帯送信失敗】"))
+        Assert.Equal("顧客番号[2]氏名[鈴木花子]", Section("【携帯のみ帯送信失敗】"))
         Assert.Contains("[帯送信成功(PC)　　　：1]", Result("SendResultSimple.txt"))
         Assert.Contains("[携帯のみ失敗　　　　：1]", Result("SendResultSimple.txt"))
         Assert.Contains("[非同期送信エラー]", Result("SendResult.txt"))
