@@ -58,8 +58,11 @@ Public Class MessageStream
     Public Property Subject As String = ""
     Public Property Text As String = ""
     Public Property ContentType As String = "text/plain"
+    Private Built As MimeMessage
 
+    ''' <summary>Built once, so that Store writes the very message that was sent.</summary>
     Friend Function ToMimeMessage() As MimeMessage
+        If Built IsNot Nothing Then Return Built
         Dim charset As Encoding = Encoding.GetEncoding("iso-2022-jp")
         Dim message As New MimeMessage()
         message.From.Add(From.ToMailbox(charset))
@@ -86,6 +89,7 @@ Public Class MessageStream
         Else
             message.Body = New MessagePartStream With {.Text = Text}.ToPart()
         End If
+        Built = message
         Return message
     End Function
 
