@@ -7,9 +7,9 @@ Public Class KeyTests
         Exec("UPDATE 雛形署名マスタ SET 件名 = '[[ %本日% ]] 新着[[ %新着全物件数% ]]件 全[[ %全物件数% ]]件', " &
              "本体 = '[[ %担当者% ]]/[[ %戸建数% ]]/[[ %合計% ]]/[[ %あいさつ% ]]' WHERE 番号 = 1;
              UPDATE 顧客マスタ SET 担当者 = '田中';
-             INSERT INTO B_物件 (物件番号, 物件分類, 種別, 登録日) VALUES (103, 0, 0, '" & Format(Now.AddDays(-2), "yy/MM/dd") & "'), (104, 0, 2, '" & Format(Now.AddDays(-3), "yy/MM/dd") & "');
              INSERT INTO 固定キーマスタ VALUES ('[[ %戸建数% ]]', 0, 'SELECT * FROM B_物件 WHERE 種別 = 0 ORDER BY 物件番号'),
                ('[[ %合計% ]]', 1, '[[ %戸建数% ]]　＋　10'), ('[[ %あいさつ% ]]', 2, '[[ %会社名% ]]から[[ %顧客名% ]]様へ')")
+        Exec("INSERT INTO B_物件 (物件番号, 物件分類, 種別, 登録日) VALUES (103, 0, 0, ?), (104, 0, 2, ?)", Values:={Format(Now.AddDays(-2), "yy/MM/dd"), Format(Now.AddDays(-3), "yy/MM/dd")})
         Assert.True(Send())
 
         Dim Mail = Assert.Single(Mails("hanako@example.jp"))

@@ -3,12 +3,12 @@ Public Class ScheduleTests
     Private Sub LayRules()
         Lay()
         Ini("nameB_SysMail.ini", SysMail("ScheduleRule=1"))
-        Exec("DELETE FROM 選択送信リスト WHERE 顧客番号 <> 2;
-              INSERT INTO ルールマスタ VALUES
+        Exec("DELETE FROM 選択送信リスト WHERE 顧客番号 <> 2")
+        Exec("INSERT INTO ルールマスタ VALUES
                 (1, '毎週', 0, '1111111', 0, '最終帯送信日', 'SELECT * FROM 顧客マスタ WHERE 顧客番号 > 0', '09:00', 1, '週'),
-                (2, '毎月', 1, '', " & Now.Day & ", '最終帯送信日', 'SELECT * FROM 顧客マスタ WHERE 顧客番号 > 0', '10:00', 1, '月'),
+                (2, '毎月', 1, '', ?, '最終帯送信日', 'SELECT * FROM 顧客マスタ WHERE 顧客番号 > 0', '10:00', 1, '月'),
                 (3, 'フォロー', 2, '', 0, '最終帯送信日 ==> 3 日後', 'SELECT * FROM 顧客マスタ WHERE 顧客番号 > 0', '11:00', 2, 'お電話'),
-                (4, '他の項目', 2, '', 0, '登録日 ==> 1 日後', 'SELECT * FROM 顧客マスタ WHERE 顧客番号 > 0', '', 2, '')")
+                (4, '他の項目', 2, '', 0, '登録日 ==> 1 日後', 'SELECT * FROM 顧客マスタ WHERE 顧客番号 > 0', '', 2, '')", Values:={Now.Day})
     End Sub
 
     <Fact>
@@ -41,7 +41,7 @@ Public Class ScheduleTests
         Dim Customer As DataRow = Rows("SELECT * FROM 配信顧客リスト").Rows(0)
         Assert.Equal(2, Customer("顧客番号"))
         Assert.Equal(Format(Start, "yyyy/MM/dd"), Customer("開始日時"))
-        Dim Steps As DataTable = Rows("SELECT * FROM 配信予定リスト WHERE 顧客リストID = " & Customer("顧客リストID").ToString() & " ORDER BY シリアルNo")
+        Dim Steps As DataTable = Rows("SELECT * FROM 配信予定リスト ORDER BY シリアルNo")
         Assert.Equal({Format(Start, "yyyy/MM/dd 09:00:00"), Format(Start.AddDays(7), "yyyy/MM/dd 09:00:00")},
                      Steps.Rows.Cast(Of DataRow).Select(Function(Row) Row("送信日時").ToString()))
         Assert.Equal("お電話(自動帯送信)" & vbCrLf & "ステップメール「春の案内」の配信を開始（計 2回 " & Format(Start, "yyyy/MM/dd") & "～" & Format(Start.AddDays(7), "yyyy/MM/dd") & "）" & vbCrLf,

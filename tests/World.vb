@@ -29,10 +29,13 @@ Friend Module World
         File.WriteAllText(If(Name = "dyn_srv.ini", Path.Combine(Folder, Name), Path.Combine(Folder, "B_system", Name)), Text, SJIS)
     End Sub
 
-    Friend Sub Exec(ByVal Sql As String, Optional ByVal Mail As Boolean = False)
+    Friend Sub Exec(ByVal Sql As String, Optional ByVal Mail As Boolean = False, Optional ByVal Values As Object() = Nothing)
         Dim cn = clsDB.OpenDB(Mail)
         Using cmd = cn.CreateCommand()
             cmd.CommandText = Sql
+            For Each Value As Object In If(Values, {})
+                cmd.Parameters.AddWithValue("", Value)
+            Next
             cmd.ExecuteNonQuery()
         End Using
         clsDB.CloseDB(cn)
@@ -72,7 +75,7 @@ Friend Module World
         Ini("nameB_SysMail.ini", SysMail())
         MakeDb("B6ProDB", False)
         MakeDb("B6ProMailDB", True)
-        Exec("INSERT INTO メールアカウントマスタ VALUES (1, '山田不動産', 'info@example.jp', '127.0.0.1', " & SmtpPort & ", 0, '127.0.0.1', 'info', '', 30)", True)
+        Exec("INSERT INTO メールアカウントマスタ VALUES (1, '山田不動産', 'info@example.jp', '127.0.0.1', ?, 0, '127.0.0.1', 'info', '', 30)", True, {SmtpPort})
         Exec("INSERT INTO 雛形署名マスタ VALUES (1, 1, 1, 2, 1, '[[ %顧客名% ]]様 新着物件のご案内', '[[ %顧客名% ]]様' || char(13,10) || '[[ %会社名% ]]です。');
             INSERT INTO 雛形署名マスタ VALUES (2, 1, 1, 11, 1, '物件情報変更のお知らせ', '[[ %顧客名% ]]様 変更のお知らせです。');
             INSERT INTO 雛形署名マスタ VALUES (3, 2, 1, -1, 1, '', '[[ %会社名% ]] TEL [[ %TEL% ]]');
@@ -86,12 +89,12 @@ Friend Module World
               (2, 'C2', '鈴木花子', 'hanako@example.jp', 1, '', 0, ''),
               (3, 'C3', '佐藤次郎', '', 0, 'jiro@mobile.example.jp', 0, '');
             INSERT INTO B_種別マスタ VALUES (0, '戸建'), (1, 'マンション'), (2, '土地');
-            INSERT INTO B_物件 (物件番号, 物件コード, 物件分類, 種別, 種目, 物件名, 住所1, 住所2, 価格, 土地面積, 建物面積, 部屋数, 間取,
-              地上階, 地下階, 階建, 西暦築年月, 引渡時期, 引渡年月, HP公開, 公開オプション, 登録日, 元付業者No) VALUES
-              (101, 'K101', 0, 0, '新築戸建', '緑町の家', '東京都緑町', '1-2-3', 3980, 100, 80, 3, 'LDK', 2, 0, 2, '" & Format(Now.AddMonths(-40), "yyyy/MM") & "', '相談', '2027/03/25', 1, 0, '" & Format(Now, "yy/MM/dd") & "', 1),
-              (102, 'M102', 1, 1, '中古マンション', 'グリーンハイツ', '東京都青町', '4-5', 2500, 0, 60, 2, 'LDK', 5, 1, 10, '2000/10', '', '', 1, 1, '20/01/01', 0);
             INSERT INTO Q_元付業者 VALUES (1, '元付商事', '03-9999-0000', '', '', '');
             INSERT INTO 選択送信リスト VALUES (1, 101, 1, 0), (1, 102, 1, 0), (2, 101, 1, 0), (3, 101, 1, 0);")
+        Exec("INSERT INTO B_物件 (物件番号, 物件コード, 物件分類, 種別, 種目, 物件名, 住所1, 住所2, 価格, 土地面積, 建物面積, 部屋数, 間取,
+              地上階, 地下階, 階建, 西暦築年月, 引渡時期, 引渡年月, HP公開, 公開オプション, 登録日, 元付業者No) VALUES
+              (101, 'K101', 0, 0, '新築戸建', '緑町の家', '東京都緑町', '1-2-3', 3980, 100, 80, 3, 'LDK', 2, 0, 2, ?, '相談', '2027/03/25', 1, 0, ?, 1),
+              (102, 'M102', 1, 1, '中古マンション', 'グリーンハイツ', '東京都青町', '4-5', 2500, 0, 60, 2, 'LDK', 5, 1, 10, ?, '', '', 1, 1, '20/01/01', 0)", Values:={Format(Now.AddMonths(-40), "yyyy/MM"), Format(Now, "yy/MM/dd"), Format(Now.AddMonths(-314), "yyyy/MM")})
     End Sub
 
     Private Sub StartServer()
