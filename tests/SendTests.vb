@@ -1,5 +1,3 @@
-Imports Mono.Data.Sqlite
-
 ''' <summary>Jobs 6, 12, 13 and 14: StartProc's listing mail, result files, DB log and cancel.</summary>
 Public Class SendTests
     <Fact>

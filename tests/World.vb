@@ -1,7 +1,3 @@
-Imports System.ComponentModel
-Imports System.Text
-Imports MimeKit
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>

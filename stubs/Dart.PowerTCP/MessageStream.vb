@@ -1,8 +1,5 @@
 ' Stand-in for the commercial PowerTCP SecureMail component (Dart.PowerTCP.SecureMail), which
 ' can't be had here: only the members that AutoSender calls, handing the real work to MimeKit.
-Imports System.IO
-Imports System.Text
-Imports MimeKit
 
 Public Enum ContentEncoding
     SevenBit

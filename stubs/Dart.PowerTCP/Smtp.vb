@@ -1,10 +1,5 @@
 ' Stand-in for the commercial PowerTCP SecureMail component (Dart.PowerTCP.SecureMail), which
 ' can't be had here: the SMTP and POP clients that AutoSender calls, handing on to MailKit.
-Imports System.Threading
-Imports MailKit
-Imports MailKit.Net.Pop3
-Imports MailKit.Net.Smtp
-Imports MailKit.Security
 
 Public Enum Security
     None

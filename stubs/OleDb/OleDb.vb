@@ -1,8 +1,6 @@
 ' Stand-in for System.Data.OleDb and the Jet (Access) provider, which Mono doesn't implement:
 ' the file named by Data Source is a SQLite database, opened through Mono.Data.Sqlite, and the
 ' Jet SQL that AutoSender sends is turned into SQLite's. Only the members AutoSender calls.
-Imports System.Text.RegularExpressions
-Imports Mono.Data.Sqlite
 
 Namespace Global.System.Data.OleDb
 
