@@ -10,7 +10,7 @@ Public Class ProgramTests
             Dim Refused As Boolean = False
             For i As Integer = 1 To 300
                 Threading.Thread.Sleep(100)
-                Refused = File.ReadAllText(Path.Combine(Folder, "AutoSenderLog.txt"), SJIS).Split({vbCrLf}, StringSplitOptions.None)(0).EndsWith("【ProcStart】排他ロック中")
+                Refused = File.Exists(Path.Combine(Folder, "AutoSenderLog.txt")) AndAlso File.ReadAllText(Path.Combine(Folder, "AutoSenderLog.txt"), SJIS).Split({vbCrLf}, StringSplitOptions.None)(0).EndsWith("【ProcStart】排他ロック中")
                 If Refused Then Exit For
             Next
             Program.Kill()
