@@ -4,13 +4,14 @@ Public Class ProgramTests
     Public Sub YoungLockRefusesTheStartAndStaysAsItWas()
         Lay()
         Dim Lock As String = Path.Combine(Folder, "Interlock")
+        Dim RunLog As String = Path.Combine(Folder, "AutoSenderLog.txt")
         File.WriteAllText(Lock, Format(Now.AddSeconds(-30), "yyyy/MM/dd HH:mm:ss") & vbCrLf & "other", SJIS)
         Dim Before As Byte() = File.ReadAllBytes(Lock)
         Using Program As Process = Process.Start(New ProcessStartInfo("mono", "AutoSender.exe x 0 name -n -n") With {.WorkingDirectory = Folder, .UseShellExecute = False})
             Dim Refused As Boolean = False
             For i As Integer = 1 To 300
                 Threading.Thread.Sleep(100)
-                Refused = File.Exists(Path.Combine(Folder, "AutoSenderLog.txt")) AndAlso File.ReadAllText(Path.Combine(Folder, "AutoSenderLog.txt"), SJIS).Split({vbCrLf}, StringSplitOptions.None)(0).EndsWith("【ProcStart】排他ロック中")
+                Refused = File.Exists(RunLog) AndAlso File.ReadAllText(RunLog, SJIS).Split({vbCrLf}, StringSplitOptions.None)(0).EndsWith("【ProcStart】排他ロック中")
                 If Refused Then Exit For
             Next
             Program.Kill()
