@@ -581,8 +581,9 @@ Public Class clsFixedKey
                                 AutoSend.cSendData = cSendData
                                 AutoSend.CustRow = Me.CustRow
                                 ' The nested ReplaceKey runs the full replacement, so a free
-                                ' definition may itself contain fixed keys and master keys.
-                                strFixedKeyDefine = AutoSend.ReplaceKey(dRow("固定キー定義").ToString, , )
+                                ' definition may itself contain fixed keys and master keys; its
+                                ' free keys stay as they are, so a definition naming itself ends.
+                                strFixedKeyDefine = AutoSend.ReplaceKey(dRow("固定キー定義").ToString, , True)
                             Catch ex As Exception
                                 ' A failure inside the nested replacement is only logged, and the
                                 ' key is then left unreplaced.
@@ -710,7 +711,7 @@ Public Class clsFixedKey
                     ' strFreeMode stays "" and every joined row is counted.
                     strFreeMode = Mid(strSQL, intWherePos, intOrderPos - intWherePos)
                 Else
-                    strFreeMode = Mid(strSQL, intWherePos, Len(strSQL) - intWherePos)
+                    strFreeMode = Mid(strSQL, intWherePos, Len(strSQL) - intWherePos + 1)
                 End If
             End If
             'データベースオープン

@@ -388,8 +388,8 @@ Public Class clsHinagata
         ' returns False.
         Dim r() As System.Data.DataRow
         Try
-            '商談 
-            r = DtExplanation.Select("情報 = 1 AND 携帯フラグ = 1")
+            '成約 
+            r = DtExplanation.Select("情報 = 2 AND 携帯フラグ = 1")
             If r Is Nothing Then
                 Return False
             End If
@@ -405,8 +405,8 @@ Public Class clsHinagata
             End If
             _Hinagatas.ExpSeiyakuPos = CInt(r(0).Item("表示順"))
 
-            '成約 
-            r = DtExplanation.Select("情報 = 2 AND 携帯フラグ = 1")
+            '商談 
+            r = DtExplanation.Select("情報 = 1 AND 携帯フラグ = 1")
             If r Is Nothing Then
                 Return False
             End If
@@ -450,8 +450,8 @@ Public Class clsHinagata
             End If
             _Hinagatas.ExpKakakuHenkouPos = CInt(r(0).Item("表示順"))
 
-            '商談 
-            r = DtExplanation.Select("情報 = 1 AND 携帯フラグ = 2")
+            '成約 
+            r = DtExplanation.Select("情報 = 2 AND 携帯フラグ = 2")
             If r Is Nothing Then
                 Return False
             End If
@@ -465,8 +465,8 @@ Public Class clsHinagata
             End If
             _Hinagatas.ExpSeiyakuPhPos = CInt(r(0).Item("表示順"))
 
-            '成約 
-            r = DtExplanation.Select("情報 = 2 AND 携帯フラグ = 2")
+            '商談 
+            r = DtExplanation.Select("情報 = 1 AND 携帯フラグ = 2")
             If r Is Nothing Then
                 Return False
             End If

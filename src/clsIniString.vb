@@ -349,8 +349,9 @@ Public Class clsIniString
                 _Dyn.PC_Detail = ReadIni("pc", "detail", "", iniFile)
                 _Dyn.SMF_Detail = ReadIni("smf", "detail", "", iniFile)
                 ' The string becomes a Boolean on assignment. "True", "False" or a number convert.
-                ' An empty or missing value throws, and GetIni returns False.
-                _Dyn.AccountShow = ReadIni("account", "account", "", iniFile)
+                ' An empty or missing value gives False.
+                Dim strAccount As String = ReadIni("account", "account", "", iniFile)
+                _Dyn.AccountShow = strAccount <> "" AndAlso CBool(strAccount)
                 '------------------------ADD 2008/06/20 不具合修正------------------------
             End If
 

@@ -5,7 +5,7 @@
 Public Class clsLog
     Implements IDisposable
     Private LogFile As String
-    Public LogText As String
+    Public LogText As String = ""
 
     ''' <summary>
     ''' FileName is relative to the startup folder. Delete = True empties an existing log. Every
@@ -22,7 +22,7 @@ Public Class clsLog
                     LogFileCreate()
                 End If
             End If
-            ' WriteLog splits LogText, so it depends on this read having filled it.
+            ' WriteLog splits LogText, which stays empty when this read fails.
             LogFileRead()
         Catch ex As Exception
 

@@ -238,7 +238,7 @@ Partial Public Class clsMailCreate
 
                 wHtmlBody = New MessagePartStream
                 wHtmlBody.Charset = "iso-2022-jp"
-                wMailSendData.ContentEncoding = ContentEncoding.SevenBit
+                wHtmlBody.ContentEncoding = ContentEncoding.SevenBit
                 wHtmlBody.ContentType = "text/html"
 
                 wHtmlBody.Text = ReplacingProhibitionWord(HtmlBody.Trim)
@@ -295,14 +295,14 @@ Partial Public Class clsMailCreate
 
             cLog.WriteLog("【MailSend】[送信実行]")
 
-            '送信開始
-            MailAuth.BeginSend(MsgStr, MsgStr)
-
             ' EndSend runs when the asynchronous send completes and clears SendWait, so this loop
             ' blocks MailSend, polling every 100 ms. SendResult stays True unless EndSend saw an
             ' exception.
             SendWait = True
             SendResult = True
+            '送信開始
+            MailAuth.BeginSend(MsgStr, MsgStr)
+
             While SendWait
                 Thread.Sleep(100)
             End While

@@ -256,7 +256,7 @@ Partial Public Class clsMailCreate
                                  Or CInt(.Item("公開オプション")) <= 1 Then
                                     If MailType = MAIL_SEND_CUSTOMER Then
                                         'メール設定が携帯ありの場合
-                                        If ((SendType = SEND_MOBILE) And (cIniString.Config.Cellular = ATTESTMODE_DENNAI)) _
+                                        If ((SendType = SEND_MOBILE) And (cIniString.Config.Cellular = MAIL_USE)) _
                                             And ((Not CInt(.Item("公開オプション")) = 2) _
                                                 Or ((CInt(.Item("公開オプション")) = 2) And (cIniString.Config.PhDescriptionPageMake = DELETE_ARG))) _
                                             Or (SendType = SEND_PC) Then
@@ -693,9 +693,9 @@ Partial Public Class clsMailCreate
                                         strDetail = "---"
                                     End If
 
-                                ' The listed columns produce no text. "間取?" matches 間取 followed by
-                                ' exactly one character. Every column not listed is formatted by
-                                ' its data type.
+                                ' The listed columns, and keys with no column, produce no text. "間取?"
+                                ' matches 間取 followed by exactly one character. Every column not
+                                ' listed is formatted by its data type.
                                 Case Else
                                     '登録によるアドレス帳データベースの整合対処
                                     If retValue Like "写真*" Or retValue Like "接道種別*" Or retValue Like "位置指定*" Or retValue Like "接道方向*" _
@@ -705,7 +705,7 @@ Partial Public Class clsMailCreate
                                         Or retValue Like "手数料単位" Or retValue Like "動画" Or retValue Like "間取?" Or retValue Like "特色コード" _
                                         Or retValue Like "特選コード" Or retValue Like "画像コード" Or retValue Like "元付業者No" Or retValue Like "客付業者No" _
                                         Or retValue Like "間取番号" Or retValue Like "借地期限年" Or retValue Like "借地期限月" Or retValue Like "借地期間年" _
-                                        Or retValue Like "借地期間月" Then
+                                        Or retValue Like "借地期間月" Or Not ds.Columns.Contains(retValue) Then
                                         '変換対象外の項目
                                     ElseIf ds.Columns(retValue).DataType Is System.Type.GetType("System.Int16") _
                                         Or ds.Columns(retValue).DataType Is System.Type.GetType("System.Int32") _

@@ -294,35 +294,38 @@ Partial Public Class clsMailCreate
         Dim i As Integer
 
         Cn = clsDB.OpenDB(False)
+        Try
 
-        For i = 0 To DtEstate.Rows.Count - 1
-            strSQL = "UPDATE 送信済みリスト" & cIniString.SelectNumString &
-                        " SET 帯送信 = '" & Format(dtNow, "yy/MM/dd") & "'"
-            ' Every row gets today's 帯送信 date. Codes 1-3 also set a sent flag, and any other code
-            ' updates only the date.
-            Select Case intEditAction
-                Case 1      '成約済み情報
-                    strSQL = strSQL & ", 成約済送信 = True"
-                Case 2      '商談中
-                    strSQL = strSQL & ", 商談中送信 = True"
-                Case 3      '売止め
-                    strSQL = strSQL & ", 売止め送信 = True"
-                Case 4      '価格変更送信
-                    ' An empty count is treated as 0 before adding one. The change flag is cleared
-                    ' so the same price change is not counted twice.
-                    strSQL = strSQL & ", 価格変更送信回数 = " & CInt(IIf(DtEstate.Rows(i).Item("価格変更送信回数").ToString = "", "0", DtEstate.Rows(i).Item("価格変更送信回数").ToString)) + 1
-                    strSQL = strSQL & ", 価格変更Flg = False"
-            End Select
+            For i = 0 To DtEstate.Rows.Count - 1
+                strSQL = "UPDATE 送信済みリスト" & cIniString.SelectNumString &
+                            " SET 帯送信 = '" & Format(dtNow, "yy/MM/dd") & "'"
+                ' Every row gets today's 帯送信 date. Codes 1-3 also set a sent flag, and any other code
+                ' updates only the date.
+                Select Case intEditAction
+                    Case 1      '成約済み情報
+                        strSQL = strSQL & ", 成約済送信 = True"
+                    Case 2      '商談中
+                        strSQL = strSQL & ", 商談中送信 = True"
+                    Case 3      '売止め
+                        strSQL = strSQL & ", 売止め送信 = True"
+                    Case 4      '価格変更送信
+                        ' An empty count is treated as 0 before adding one. The change flag is cleared
+                        ' so the same price change is not counted twice.
+                        strSQL = strSQL & ", 価格変更送信回数 = " & CInt(IIf(DtEstate.Rows(i).Item("価格変更送信回数").ToString = "", "0", DtEstate.Rows(i).Item("価格変更送信回数").ToString)) + 1
+                        strSQL = strSQL & ", 価格変更Flg = False"
+                End Select
 
-            ' Rows are matched on both customer number and listing number.
-            strSQL = strSQL & " WHERE 顧客番号 = " & CustRow.Item("顧客番号").ToString &
-                        " AND 物件番号 = " & DtEstate.Rows(i).Item("物件番号").ToString
-            '送信済みリスト更新
-            Flg = clsDB.UpdateData(Cn, strSQL)
+                ' Rows are matched on both customer number and listing number.
+                strSQL = strSQL & " WHERE 顧客番号 = " & CustRow.Item("顧客番号").ToString &
+                            " AND 物件番号 = " & DtEstate.Rows(i).Item("物件番号").ToString
+                '送信済みリスト更新
+                Flg = clsDB.UpdateData(Cn, strSQL)
 
-        Next
+            Next
 
-        clsDB.CloseDB(Cn)
+        Finally
+            clsDB.CloseDB(Cn)
+        End Try
 
     End Sub
 

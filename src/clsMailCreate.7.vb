@@ -139,12 +139,12 @@ Partial Public Class clsMailCreate : Implements IDisposable
 
                                         ' 固定条件 is read as "<column> ==> <number> <unit>", e.g.
                                         ' "登録日 ==> 2 週間後". With a 登録日 of 2024/01/10 that gives
-                                        ' 2024/01/24. Text without the separator, or without a
-                                        ' space before the unit, makes Substring throw and ends
-                                        ' the whole run.
+                                        ' 2024/01/24. Text without the separator gives no date.
+                                        ' Text without a space before the unit makes Substring
+                                        ' throw and ends the whole run.
                                         intFDate_Num = rsRule("固定条件").ToString.IndexOf(" ==> ")
 
-                                        If 0 <> intFDate_Num Then
+                                        If 0 < intFDate_Num Then
                                             strFDate_Num = rsRule("固定条件").ToString.Substring(0, intFDate_Num)
                                             strFCondition_Num = rsRule("固定条件").ToString.Substring(intFDate_Num + 5)
 

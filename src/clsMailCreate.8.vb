@@ -184,8 +184,8 @@ Partial Public Class clsMailCreate
             'ステップメール配信予定登録
             Call SaveSchedule(Cn, scenarioId, hid_customer_list, firstDate, maxCnt, sDsptDayt, eDsptDayt)
             ' The summary is written only when a start date was set, which means only when
-            ' scenarioflg is true.
-            If IsDate(firstDate) AndAlso firstDate > DateTime.MinValue Then
+            ' scenarioflg is true, and a step was scheduled.
+            If IsDate(firstDate) AndAlso firstDate > DateTime.MinValue AndAlso maxCnt > 0 Then
                 UpdateCustScheduleMemo(Cn, ruleNo, customerNo, scheduleNo, scenarioName, maxCnt, sDsptDayt, eDsptDayt)
             End If
             SaveCustomer = True
@@ -272,10 +272,9 @@ Partial Public Class clsMailCreate
                             firstDate = hidSchedDate
                         End If
                         lastDate = hidSchedDate
-                        ' maxCnt is the ステップNo of the last step, not the number of rows. It equals
-                        ' the step count only when the step numbers run 1, 2, 3 with no gaps.
-                        ' Because of ORDER BY, the last row has the highest number.
-                        maxCnt = stepNo
+                        ' maxCnt is the number of rows inserted so far, whatever the ステップNo
+                        ' values.
+                        maxCnt = serialNo
                     End If
                     ' Steps are chained, so each interval counts from the previous step's send
                     ' date, not from the start. For example, intervals of 0 days, 3 days and 1

@@ -414,7 +414,7 @@ Partial Public Class clsMailCreate
                         "[変更送信成功(携帯)：" & SuccessPhCnt2 & "]")
             End If
 
-            If sender.CancellationPending = False And e.Cancel = True Then
+            If sender.CancellationPending = True And e.Cancel = True Then
                 ResultWrite.WriteResult("送信処理途中で終了しています", True)
             End If
 

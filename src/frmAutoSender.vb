@@ -264,6 +264,7 @@ Public Class frmAutoSender
 
         Catch ex As Exception
             cLog.WriteLog("【bwSend_DoWork】" & ex.Message.ToString)
+            e.Result = "送信処理でエラーが発生しました。"
         Finally
             cMailCreate.Dispose()
             cMailCreate = Nothing
@@ -391,9 +392,9 @@ Public Class frmAutoSender
         Dim tSpan As TimeSpan
 
         ' The lock file holds the time stamp on its first line and the sender's name on the
-        ' second.
+        ' second. A file without a time stamp is dated by its last write.
         arrLine = Split(LockFileRead(), vbCrLf)
-        dateCheck = CDate(arrLine(0))
+        If IsDate(arrLine(0)) Then dateCheck = CDate(arrLine(0)) Else dateCheck = System.IO.File.GetLastWriteTime(LockFileName)
 
         tSpan = Now - dateCheck
         ' A lock is stale after 300 seconds without a rewrite, while a running holder rewrites it

@@ -5,16 +5,17 @@ Public Class KeyTests
         Lay()
         Ini("B_SysDat.ini", "[CustomFixedProperty]" & vbCrLf & "TodayStyle=5" & vbCrLf)
         Exec("UPDATE 雛形署名マスタ SET 件名 = '[[ %本日% ]] 新着[[ %新着全物件数% ]]件 全[[ %全物件数% ]]件', " &
-             "本体 = '[[ %担当者% ]]/[[ %戸建数% ]]/[[ %合計% ]]/[[ %あいさつ% ]]' WHERE 番号 = 1;
+             "本体 = '[[ %担当者% ]]/[[ %戸建数% ]]/[[ %合計% ]]/[[ %あいさつ% ]]/[[ %土地数% ]]/[[ %自己% ]]' WHERE 番号 = 1;
              UPDATE 顧客マスタ SET 担当者 = '田中';
              INSERT INTO 固定キーマスタ VALUES ('[[ %戸建数% ]]', 0, 'SELECT * FROM B_物件 WHERE 種別 = 0 ORDER BY 物件番号'),
-               ('[[ %合計% ]]', 1, '[[ %戸建数% ]]　＋　10'), ('[[ %あいさつ% ]]', 2, '[[ %会社名% ]]から[[ %顧客名% ]]様へ')")
+               ('[[ %合計% ]]', 1, '[[ %戸建数% ]]　＋　10'), ('[[ %あいさつ% ]]', 2, '[[ %会社名% ]]から[[ %顧客名% ]]様へ'),
+               ('[[ %土地数% ]]', 0, 'SELECT * FROM B_物件 WHERE 種別 = 2'), ('[[ %自己% ]]', 2, '自己[[ %自己% ]]')")
         Exec("INSERT INTO B_物件 (物件番号, 物件分類, 種別, 登録日) VALUES (103, 0, 0, ?), (104, 0, 2, ?)", Values:={Format(Now.AddDays(-2), "yy/MM/dd"), Format(Now.AddDays(-3), "yy/MM/dd")})
         Assert.True(Send())
 
         Dim Mail = Assert.Single(Mails("hanako@example.jp"))
         Assert.Equal(Format(Now, "yyyy年MM月dd日") & " 新着2件 全4件", Mail.Subject)
-        Assert.StartsWith("田中/2/12/山田不動産から鈴木花子様へ", Mail.TextBody)
+        Assert.StartsWith("田中/2/12/山田不動産から鈴木花子様へ/1/自己[[ %自己% ]]", Mail.TextBody)
     End Sub
 
     <Fact>
@@ -22,7 +23,15 @@ Public Class KeyTests
         Lay()
         Ini("dyn_srv.ini", "[pc]" & vbCrLf & "detail=http://dyn.example.jp/pc?no=" & vbCrLf & "[smf]" & vbCrLf & "detail=http://dyn.example.jp/smf?no=" & vbCrLf & "[account]" & vbCrLf & "account=False" & vbCrLf)
         Exec("INSERT INTO Q_諸費用1 VALUES (101, '登記費用', 300000); INSERT INTO Q_接道1 VALUES (101, '1', '', '南', 4, 8.5)")
-        Assert.True(Send())
+        Dim PartsPh As String = Path.Combine(Folder, "B_Temp", "TempMail", "matching_parts_ph.txt")
+        Dim Template As Byte() = File.ReadAllBytes(PartsPh)
+        File.AppendAllText(PartsPh, "[[ %列の無い項目% ]]", SJIS)
+        Try
+            Assert.True(Send())
+        Finally
+            File.WriteAllBytes(PartsPh, Template)
+        End Try
+        Assert.DoesNotContain("項目", Assert.Single(Mails("taro@mobile.example.jp")).TextBody)
 
         Dim Body As String = Assert.Single(Mails("taro@example.jp")).TextBody
         For Each Expected As String In {"■Bk101　戸建　緑町の家", "　価格：3980万円", "　所在地：東京都緑町1-2-3",

@@ -23,8 +23,10 @@ Public Class LoadTests
         Assert.Equal("http://dyn.example.jp/?no=", cIniString.Dyn.PC_Detail)
         Assert.True(cIniString.Dyn.AccountShow)
 
-        Ini("dyn_srv.ini", "[pc]" & vbCrLf & "detail=http://dyn.example.jp/?no=" & vbCrLf)
-        Assert.False(Settings().GetIni())
+        Ini("dyn_srv.ini", "[pc]" & vbCrLf & "detail=http://dyn.example.jp/?no=" & vbCrLf & "[account]" & vbCrLf & "account=" & vbCrLf)
+        cIniString = Settings()
+        Assert.True(cIniString.GetIni())
+        Assert.False(cIniString.Dyn.AccountShow)
     End Sub
 
     <Fact>
@@ -40,6 +42,7 @@ Public Class LoadTests
         Assert.Equal("物件情報変更のお知らせ", cHinagata.Hinagatas.NotNormalSubject)
         Assert.Equal("【価格変更】", cHinagata.Hinagatas.ExpKakakuHenkou)
         Assert.Equal(2, cHinagata.Hinagatas.ExpSeiyakuPos)
+        Assert.Equal("成約", cHinagata.Hinagatas.ExpSeiyakuPh)
         Assert.StartsWith(vbCrLf & "----", cHinagata.TextTemplates.Matching_c)
 
         Exec("DELETE FROM 雛形署名マスタ WHERE 番号 = 6")

@@ -5,19 +5,22 @@ Public Class ProgramTests
         Lay()
         Dim Lock As String = Path.Combine(Folder, "Interlock")
         Dim RunLog As String = Path.Combine(Folder, "AutoSenderLog.txt")
-        File.WriteAllText(Lock, Format(Now.AddSeconds(-30), "yyyy/MM/dd HH:mm:ss") & vbCrLf & "other", SJIS)
-        Dim Before As Byte() = File.ReadAllBytes(Lock)
-        Using Program As Process = Process.Start(New ProcessStartInfo("mono", "AutoSender.exe x 0 name -n -n") With {.WorkingDirectory = Folder, .UseShellExecute = False})
-            Dim Refused As Boolean = False
-            For i As Integer = 1 To 300
-                Threading.Thread.Sleep(100)
-                Refused = File.Exists(RunLog) AndAlso File.ReadAllText(RunLog, SJIS).Split({vbCrLf}, StringSplitOptions.None)(0).EndsWith("【ProcStart】排他ロック中")
-                If Refused Then Exit For
-            Next
-            Program.Kill()
-            Assert.True(Refused)
-        End Using
-        Assert.Equal(Before, File.ReadAllBytes(Lock))
+        For Each Text As String In {Format(Now.AddSeconds(-30), "yyyy/MM/dd HH:mm:ss") & vbCrLf & "other", ""}
+            File.WriteAllText(Lock, Text, SJIS)
+            File.Delete(RunLog)
+            Dim Before As Byte() = File.ReadAllBytes(Lock)
+            Using Program As Process = Process.Start(New ProcessStartInfo("mono", "AutoSender.exe x 0 name -n -n") With {.WorkingDirectory = Folder, .UseShellExecute = False})
+                Dim Refused As Boolean = False
+                For i As Integer = 1 To 300
+                    Threading.Thread.Sleep(100)
+                    Refused = File.Exists(RunLog) AndAlso File.ReadAllText(RunLog, SJIS).Split({vbCrLf}, StringSplitOptions.None)(0).EndsWith("【ProcStart】排他ロック中")
+                    If Refused Then Exit For
+                Next
+                Program.Kill()
+                Assert.True(Refused)
+            End Using
+            Assert.Equal(Before, File.ReadAllBytes(Lock))
+        Next
     End Sub
 
     <Fact>
@@ -30,6 +33,11 @@ Public Class ProgramTests
         Assert.Equal(1000, Lines.Length)
         Assert.EndsWith(" new", Lines(0))
         Assert.Equal("old 999", Lines(999))
+
+        Directory.CreateDirectory(Path.Combine(Folder, "FolderLog.txt"))
+        Using cLog As New clsLog("FolderLog.txt")
+            cLog.WriteLog("new")
+        End Using
     End Sub
 
     <Fact>
