@@ -79,7 +79,7 @@ Public Class clsLog
             '後始末
             If Not fs Is Nothing Then
                 fs.Close()
-                DirectCast(fs, IDisposable).Dispose()
+                fs.Dispose()
             End If
         Catch ex As Exception
             LogFileCreate = False

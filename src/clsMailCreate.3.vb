@@ -268,7 +268,7 @@ Partial Public Class clsMailCreate
                             wPop.Logout()
                         Finally
                             If wPop IsNot Nothing Then
-                                DirectCast(wPop, IDisposable).Dispose()
+                                wPop.Dispose()
                             End If
                         End Try
 
@@ -333,7 +333,7 @@ Partial Public Class clsMailCreate
 
             If MsgStr IsNot Nothing Then
                 MsgStr.Close()
-                DirectCast(MsgStr, IDisposable).Dispose()
+                MsgStr.Dispose()
                 MsgStr = Nothing
             End If
 
@@ -342,7 +342,7 @@ Partial Public Class clsMailCreate
                 RemoveHandler MailAuth.Progress, AddressOf Me.Progress
                 RemoveHandler MailAuth.EndSend, AddressOf Me.EndSend
                 MailAuth.Close()
-                DirectCast(MailAuth, IDisposable).Dispose()
+                MailAuth.Dispose()
                 MailAuth = Nothing
             End If
 
@@ -361,11 +361,11 @@ Partial Public Class clsMailCreate
             cLog.WriteLog("【MailSend】" & ex.Message.ToString)
             ' Only the MIME parts are disposed here, and the exception is rethrown to the caller.
             If wMailSendData IsNot Nothing Then
-                DirectCast(wMailSendData, IDisposable).Dispose()
+                wMailSendData.Dispose()
                 wMailSendData = Nothing
             End If
             If wHtmlBody IsNot Nothing Then
-                DirectCast(wHtmlBody, IDisposable).Dispose()
+                wHtmlBody.Dispose()
                 wHtmlBody = Nothing
             End If
             Throw

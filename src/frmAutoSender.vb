@@ -416,7 +416,7 @@ Public Class frmAutoSender
             If fileStr IsNot Nothing Then
                 'ファイル閉じる
                 fileStr.Close()
-                CType(fileStr, IDisposable).Dispose()
+                fileStr.Dispose()
             End If
         Catch ex As Exception
             cLog.WriteLog("【LockFileCreate】" & ex.Message.ToString)
@@ -446,7 +446,7 @@ Public Class frmAutoSender
                 If reader IsNot Nothing Then
                     'ファイル閉じる
                     reader.Close()
-                    CType(reader, IDisposable).Dispose()
+                    reader.Dispose()
                 End If
             End Try
 
@@ -477,7 +477,7 @@ Public Class frmAutoSender
                 If writer IsNot Nothing Then
                     'ファイル閉じる
                     writer.Close()
-                    CType(writer, IDisposable).Dispose()
+                    writer.Dispose()
                 End If
             End Try
 
