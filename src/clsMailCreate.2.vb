@@ -145,7 +145,7 @@ Partial Public Class clsMailCreate
                             ' The customer's wish section is added to the text body only when
                             ' CustHopeIn is 1. It is followed by a line break so the listings
                             ' start on a new line.
-                            ExpTextKibou = GetKibouData(cHinagata.TextTemplates.Matching_req, KBreadSet(CustRow), SENDMAIL_TYPE.TYPE_PC) & vbCrLf
+                            ExpTextKibou = GetKibouData(cHinagata.TextTemplates.Matching_req, KBreadSet(CustRow), SENDMAIL_HTML.TYPE_TEXT) & vbCrLf
                         Else
                             ExpTextKibou = ""
                         End If
@@ -158,7 +158,7 @@ Partial Public Class clsMailCreate
 
                                 ' This is the HTML form of the wish section, taken from the HTML
                                 ' template and ended with a <br>.
-                                ExpTextHTMLPh = GetKibouData(cHinagata.HtmlTemplates.Matching_req, KBreadSet(CustRow), SENDMAIL_TYPE.TYPE_PH) & "<br>" & vbCrLf
+                                ExpTextHTMLPh = GetKibouData(cHinagata.HtmlTemplates.Matching_req, KBreadSet(CustRow), SENDMAIL_HTML.TYPE_HTML) & "<br>" & vbCrLf
 
                             Else
                                 ExpTextHTMLPh = ""
@@ -467,7 +467,7 @@ Partial Public Class clsMailCreate
 
 
                         If cIniString.Config.CustHopeIn = 1 Then
-                            ExpTextKibou = GetKibouData(cHinagata.TextTemplates.Matching_req, KBreadSet(CustRow), SENDMAIL_TYPE.TYPE_PC) & vbCrLf
+                            ExpTextKibou = GetKibouData(cHinagata.TextTemplates.Matching_req, KBreadSet(CustRow), SENDMAIL_HTML.TYPE_TEXT) & vbCrLf
                         Else
                             ExpTextKibou = ""
                         End If
@@ -476,7 +476,7 @@ Partial Public Class clsMailCreate
 
                             If cIniString.Config.CustHopeIn = 1 Then
 
-                                ExpTextHTMLPh = GetKibouData(cHinagata.HtmlTemplates.Matching_req, KBreadSet(CustRow), SENDMAIL_TYPE.TYPE_PH) & "<br>" & vbCrLf
+                                ExpTextHTMLPh = GetKibouData(cHinagata.HtmlTemplates.Matching_req, KBreadSet(CustRow), SENDMAIL_HTML.TYPE_HTML) & "<br>" & vbCrLf
 
                             Else
                                 ExpTextHTMLPh = ""

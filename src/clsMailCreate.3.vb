@@ -44,7 +44,7 @@ Partial Public Class clsMailCreate
             Select Case SendType
                 ' SendType 0 (PC) uses MailCount. Every other value is treated as mobile and uses
                 ' MailCountPh.
-                Case 0
+                Case SENDMAIL_TYPE.TYPE_PC
                     wMaxCount = cIniString.Config.MailCount
                 Case Else
                     wMaxCount = cIniString.Config.MailCountPh
@@ -140,7 +140,7 @@ Partial Public Class clsMailCreate
 
 
         Select Case SendType
-            Case 0
+            Case SENDMAIL_TYPE.TYPE_PC
                 ''送信先設定
                 If (CustRow.Item("Email").ToString.Trim <> "") And CBool(CustRow.Item("Email送信")) Then
                     wMailAddress = CustRow.Item("Email").ToString.Trim
@@ -561,8 +561,8 @@ Partial Public Class clsMailCreate
         Dim wMatchKey As String                         '一致確定キーワード
         Dim matchCount As Integer = 0      '一致キーワードのカウントをとっておく(Index保持)
 
-        If SendType = 0 Then
-            If MailType = 0 Then
+        If SendType = SENDMAIL_TYPE.TYPE_PC Then
+            If MailType = SENDMAIL_HTML.TYPE_TEXT Then
                 wTempFix = cHinagata.TextTemplates.Matching_c
                 ' The PC templates drop the title line. The mobile template keeps its title
                 ' keyword, which case 0 fills with the customer name.
@@ -588,7 +588,7 @@ Partial Public Class clsMailCreate
 
         ' matchCount rises once per pass, so it always equals intLoops. Values with no Case leave
         ' wMatchKey empty, and Replace with an empty search string returns the text unchanged.
-        For intLoops As Integer = 0 To 25 'キーワードの直定数に設定されている数
+        For intLoops As Integer = FIXED_KEY_INDEX.ENUM_KEY_TITLE To FIXED_KEY_INDEX.KEY_INDEX_MIDDLE 'キーワードの直定数に設定されている数
 
             wParam = ""          '変換抜文字列
             wMatchKey = ""       '一致確定キーワード
@@ -599,13 +599,13 @@ Partial Public Class clsMailCreate
             End If
 
             Select Case matchCount 'キーワードごとの処理(定数に対してプログラム自体を連動させる必要あり)
-                Case 0
+                Case FIXED_KEY_INDEX.ENUM_KEY_TITLE
                     wParam = CustRow.Item("氏名").ToString
                     wMatchKey = FIXED_KEY_TITLE
-                Case 1
+                Case FIXED_KEY_INDEX.ENUM_KEY_REQEST
                     wParam = ""
                     wMatchKey = FIXED_KEY_REQEST
-                Case 2
+                Case FIXED_KEY_INDEX.ENUM_KEY_PARTS
                     ' Builds one block per listing, numbered from 1. With no rows, the listing
                     ' keyword is replaced with an empty string.
                     For wCount As Integer = 0 To DtEstate.Rows.Count - 1
@@ -614,47 +614,47 @@ Partial Public Class clsMailCreate
                                                              wCount + 1, MailCategory, SendType, MailType)
                     Next
                     wMatchKey = FIXED_KEY_PARTS
-                Case 3
+                Case FIXED_KEY_INDEX.ENUM_KEY_PARTS_HEADBACK_COLOR
                     ' HTML colours get a "#" prefix, so EkiTitle "FFFFCC" becomes "#FFFFCC". Text
                     ' mail replaces the keyword with empty text.
-                    If MailType = 1 Then wParam = "#" & cIniString.Config.EkiTitle
+                    If MailType = SENDMAIL_HTML.TYPE_HTML Then wParam = "#" & cIniString.Config.EkiTitle
                     wMatchKey = FIXED_KEY_PARTS_HEADBACK_COLOR
-                Case 7
-                    If MailType = 1 Then wParam = "#" & cIniString.Config.EkiTitleFont
+                Case FIXED_KEY_INDEX.ENUM_KEY_PARTS_HEADFONT_COLOR
+                    If MailType = SENDMAIL_HTML.TYPE_HTML Then wParam = "#" & cIniString.Config.EkiTitleFont
                     wMatchKey = FIXED_KEY_PARTS_HEADFONT_COLOR
-                Case 11
+                Case FIXED_KEY_INDEX.ENUM_KEY_MAIL
                     wMatchKey = FIXED_KEY_MAIL
                     wParam = cIniString.Config.Email
-                Case 13
+                Case FIXED_KEY_INDEX.ENUM_KEY_SEND
                     wMatchKey = FIXED_KEY_SEND
-                Case 14
+                Case FIXED_KEY_INDEX.ENUM_KEY_SEND_FORM
                     wMatchKey = FIXED_KEY_SEND_FORM
-                Case 15
+                Case FIXED_KEY_INDEX.ENUM_KEY_ENSEN_HEADER
                     wMatchKey = FIXED_KEY_ENSEN_HEADER
                     wParam = cIniString.Config.TrainNm
-                Case 16
+                Case FIXED_KEY_INDEX.ENUM_KEY_EKI_HEADER
                     wMatchKey = FIXED_KEY_EKI_HEADER
                     wParam = cIniString.Config.StationNm
-                Case 17
+                Case FIXED_KEY_INDEX.ENUM_KEY_NUM_HEADER
                     wMatchKey = FIXED_KEY_NUM_HEADER
                     ' BCodeMode 0 labels the column 物件番号. Any other value uses 物件コード.
-                    wParam = IIf(cIniString.Config.BCodeMode = 0, "物件番号", "物件コード").ToString
-                Case 19
+                    wParam = IIf(cIniString.Config.BCodeMode = BukkenNoDisp, "物件番号", "物件コード").ToString
+                Case FIXED_KEY_INDEX.ENUM_KEY_SYOUSAI_HEADER
                     ' The detail, dynamic and smartphone link headers are filled only for HTML.
                     ' For text mail these keywords remain until RePlaceDaedFixedKey removes them.
-                    If MailType = 1 Then
+                    If MailType = SENDMAIL_HTML.TYPE_HTML Then
                         wMatchKey = FIXED_KEY_SYOUSAI_HEADER
                         wParam = "<TH align=" & """middle""" & "><FONT color=" & """#" & cIniString.Config.EkiTitleFont & """" & _
                                 " size=" & """2""" & ">詳細</FONT></TH>"
                     End If
-                Case 21
-                    If MailType = 1 Then
+                Case FIXED_KEY_INDEX.ENUM_KEY_DYN_HEADER
+                    If MailType = SENDMAIL_HTML.TYPE_HTML Then
                         wMatchKey = FIXED_KEY_DYN_HEADER
                         wParam = "<TH align=" & """middle""" & "><FONT color=" & """#" & cIniString.Config.EkiTitleFont & """" & _
                                 " size=" & """2""" & ">詳細</FONT></TH>"
                     End If
-                Case 23
-                    If MailType = 1 Then
+                Case FIXED_KEY_INDEX.ENUM_KEY_SMF_HEADER
+                    If MailType = SENDMAIL_HTML.TYPE_HTML Then
                         wMatchKey = FIXED_KEY_SMF_HEADER
                         wParam = "<TH align=" & """middle""" & "><FONT color=" & """#" & cIniString.Config.EkiTitleFont & """" & _
                                 " size=" & """2""" & ">スマートフォン</FONT></TH>"

@@ -223,7 +223,7 @@ Partial Public Class clsMailCreate
             ' Only the indexes handled below do anything. Any other index leaves both strings
             ' empty, and Replace with an empty search string returns the text unchanged, so gaps
             ' in the range are harmless.
-            For nIdx As Integer = 5 To 41
+            For nIdx As Integer = FIXED_KEY_INDEX.ENUM_KEY_REQ_HEADBACK_COLOR To FIXED_KEY_INDEX.KEY_INDEX_END
 
                 strChangeTerget = ""
                 strChange = ""
@@ -235,96 +235,96 @@ Partial Public Class clsMailCreate
                 End If
 
                 Select Case nIdx
-                    Case 26
+                    Case FIXED_KEY_INDEX.ENUM_KEY_REQ_TYPE
                         strChangeTerget = FIXED_KEY_REQ_TYPE
                         strChange = KibouStruct.strSyubetu
 
-                    Case 27
+                    Case FIXED_KEY_INDEX.ENUM_KEY_REQ_ITEM
                         strChangeTerget = FIXED_KEY_REQ_ITEM
                         strChange = KibouStruct.strSyumoku
 
-                    Case 28
+                    Case FIXED_KEY_INDEX.ENUM_KEY_REQ_PRISE
                         strChangeTerget = FIXED_KEY_REQ_PRISE
                         strChange = KibouStruct.strKakaku
 
-                    Case 29
+                    Case FIXED_KEY_INDEX.ENUM_KEY_REQ_LANDAREA
                         strChangeTerget = FIXED_KEY_REQ_LANDAREA
                         strChange = KibouStruct.strTochiMen
 
-                    Case 30
+                    Case FIXED_KEY_INDEX.ENUM_KEY_REQ_BUILDAREA
                         strChangeTerget = FIXED_KEY_REQ_BUILDAREA
                         strChange = KibouStruct.strTateMen
 
-                    Case 31
+                    Case FIXED_KEY_INDEX.ENUM_KEY_REQ_RAILWAY
                         strChangeTerget = FIXED_KEY_REQ_RAILWAY
                         strChange = KibouStruct.strTrainName
 
-                    Case 32
+                    Case FIXED_KEY_INDEX.ENUM_KEY_REQ_STATION
                         strChangeTerget = FIXED_KEY_REQ_STATION
                         strChange = KibouStruct.strStationName
 
-                    Case 33
+                    Case FIXED_KEY_INDEX.ENUM_KEY_REQ_BUS
                         strChangeTerget = FIXED_KEY_REQ_BUS
                         strChange = KibouStruct.strBusChk
 
-                    Case 34
+                    Case FIXED_KEY_INDEX.ENUM_KEY_REQ_WALK
                         strChangeTerget = FIXED_KEY_REQ_WALK
                         strChange = KibouStruct.strWalk
 
-                    Case 36
+                    Case FIXED_KEY_INDEX.ENUM_KEY_REQ_ADDRESS
                         strChangeTerget = FIXED_KEY_REQ_ADDRESS
                         strChange = KibouStruct.strAddress
 
-                    Case 37
+                    Case FIXED_KEY_INDEX.ENUM_KEY_REQ_YEARSOFOLD
                         strChangeTerget = FIXED_KEY_REQ_YEARSOFOLD
                         strChange = KibouStruct.strBuild
 
-                    Case 38
+                    Case FIXED_KEY_INDEX.ENUM_KEY_REQ_MADORI
                         strChangeTerget = FIXED_KEY_REQ_MADORI
                         strChange = KibouStruct.strMadori
 
-                    Case 39
+                    Case FIXED_KEY_INDEX.ENUM_KEY_REQ_SYOUGAKU
                         strChangeTerget = FIXED_KEY_REQ_SYOUGAKU
                         strChange = KibouStruct.strSyougaku
 
-                    Case 40
+                    Case FIXED_KEY_INDEX.ENUM_KEY_REQ_CHUUGAKU
                         strChangeTerget = FIXED_KEY_REQ_CHUUGAKU
                         strChange = KibouStruct.strChuugaku
 
-                    Case 15
+                    Case FIXED_KEY_INDEX.ENUM_KEY_ENSEN_HEADER
                         strChangeTerget = FIXED_KEY_ENSEN_HEADER
                         strChange = cIniString.Config.TrainNm
 
-                    Case 16
+                    Case FIXED_KEY_INDEX.ENUM_KEY_EKI_HEADER
                         strChangeTerget = FIXED_KEY_EKI_HEADER
                         strChange = cIniString.Config.StationNm
 
-                    Case 17
+                    Case FIXED_KEY_INDEX.ENUM_KEY_NUM_HEADER
                         strChangeTerget = FIXED_KEY_NUM_HEADER
                         ' A BCodeMode of 0 selects 物件番号, and any other value selects 物件コード.
-                        strChange = IIf(cIniString.Config.BCodeMode = 0, "物件番号", "物件コード").ToString()
+                        strChange = IIf(cIniString.Config.BCodeMode = BukkenNoDisp, "物件番号", "物件コード").ToString()
 
 
                     ' When MailType is not 1, strChange stays empty and the colour placeholder is
                     ' removed from the text. The config holds the colour without "#", and "#" is
                     ' added here.
-                    Case 5
-                        If MailType = 1 Then strChange = "#" & Me.cIniString.Config.EkiTitle
+                    Case FIXED_KEY_INDEX.ENUM_KEY_REQ_HEADBACK_COLOR
+                        If MailType = SENDMAIL_HTML.TYPE_HTML Then strChange = "#" & Me.cIniString.Config.EkiTitle
                         strChangeTerget = FIXED_KEY_REQ_HEADBACK_COLOR
 
-                    Case 6
-                        If MailType = 1 Then strChange = "#" & Me.cIniString.Config.EkiOddLine
+                    Case FIXED_KEY_INDEX.ENUM_KEY_REQ_BACK_COLOR
+                        If MailType = SENDMAIL_HTML.TYPE_HTML Then strChange = "#" & Me.cIniString.Config.EkiOddLine
                         strChangeTerget = FIXED_KEY_REQ_BACK_COLOR
 
-                    Case 9
-                        If MailType = 1 Then strChange = "#" & Me.cIniString.Config.EkiTitleFont
+                    Case FIXED_KEY_INDEX.ENUM_KEY_REQ_HEADFONT_COLOR
+                        If MailType = SENDMAIL_HTML.TYPE_HTML Then strChange = "#" & Me.cIniString.Config.EkiTitleFont
                         strChangeTerget = FIXED_KEY_REQ_HEADFONT_COLOR
 
-                    Case 10
-                        If MailType = 1 Then strChange = "#" & Me.cIniString.Config.EkiOddLineFont
+                    Case FIXED_KEY_INDEX.ENUM_KEY_REQ_FONT_COLOR
+                        If MailType = SENDMAIL_HTML.TYPE_HTML Then strChange = "#" & Me.cIniString.Config.EkiOddLineFont
                         strChangeTerget = FIXED_KEY_REQ_FONT_COLOR
 
-                    Case 11
+                    Case FIXED_KEY_INDEX.ENUM_KEY_MAIL
                         strChangeTerget = FIXED_KEY_MAIL
                         strChange = cIniString.Config.Email
 

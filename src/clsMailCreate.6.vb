@@ -299,16 +299,16 @@ Partial Public Class clsMailCreate
             For i = 0 To DtEstate.Rows.Count - 1
                 strSQL = "UPDATE 送信済みリスト" & cIniString.SelectNumString &
                             " SET 帯送信 = '" & Format(dtNow, "yy/MM/dd") & "'"
-                ' Every row gets today's 帯送信 date. Codes 1-3 also set a sent flag, and any other code
-                ' updates only the date.
+                ' Every row gets today's 帯送信 date. Each category also marks its own sent columns, and
+                ' any other code updates only the date.
                 Select Case intEditAction
-                    Case 1      '成約済み情報
+                    Case SENDMAIL_CATEGORY.CATEGORY_SEIYAKU      '成約済み情報
                         strSQL = strSQL & ", 成約済送信 = True"
-                    Case 2      '商談中
+                    Case SENDMAIL_CATEGORY.CATEGORY_SYOUDAN      '商談中
                         strSQL = strSQL & ", 商談中送信 = True"
-                    Case 3      '売止め
+                    Case SENDMAIL_CATEGORY.CATEGORY_URIDOME      '売止め
                         strSQL = strSQL & ", 売止め送信 = True"
-                    Case 4      '価格変更送信
+                    Case SENDMAIL_CATEGORY.CATEGORY_KAKAKU_HENKOU      '価格変更送信
                         ' An empty count is treated as 0 before adding one. The change flag is cleared
                         ' so the same price change is not counted twice.
                         strSQL = strSQL & ", 価格変更送信回数 = " & CInt(IIf(DtEstate.Rows(i).Item("価格変更送信回数").ToString = "", "0", DtEstate.Rows(i).Item("価格変更送信回数").ToString)) + 1
