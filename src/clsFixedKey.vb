@@ -481,9 +481,9 @@ Public Class clsFixedKey
     ''' <returns>[boolean] 固定キーが含まれていればTrue</returns>
     ''' <remarks></remarks>
     Private Function GetFixedKeyFromText(ByVal strText As String) As Boolean
-        Dim mcMMM As Match                       'Matchコレクション
-        Dim m_SyusekiNum As Integer
-        Dim mcSTrin As MatchCollection
+        Dim matchItem As Match
+        Dim nbound As Integer
+        Dim mc As MatchCollection                    'Matchコレクション
         GetFixedKeyFromText = False
         ' Reset first, so a text with no keys leaves m_MatchKey as Nothing, which ReplaceKey
         ' checks before the master lookup.
@@ -495,19 +495,19 @@ Public Class clsFixedKey
         Try
 
             If regexObj.IsMatch(strText) Then
-                mcSTrin = regexObj.Matches(strText)
-                For Each mcMMM In mcSTrin
+                mc = regexObj.Matches(strText)
+                For Each matchItem In mc
                     If m_MatchKey Is Nothing Then
-                        m_SyusekiNum = 0
+                        nbound = 0
                     Else
-                        m_SyusekiNum = UBound(m_MatchKey) + 1
+                        nbound = UBound(m_MatchKey) + 1
                     End If
                     ' The array grows by one slot per match, keeping earlier entries.
-                    ReDim Preserve m_MatchKey(m_SyusekiNum)
-                    m_MatchKey(m_SyusekiNum) = mcMMM.Value
+                    ReDim Preserve m_MatchKey(nbound)
+                    m_MatchKey(nbound) = matchItem.Value
                 Next
-                mcSTrin = Nothing
-                mcMMM = Nothing
+                mc = Nothing
+                matchItem = Nothing
                 GetFixedKeyFromText = True
             End If
         Catch ex As Exception
@@ -574,22 +574,22 @@ Public Class clsFixedKey
                         If Not blnPrevInstance And Not (Trim(dRow("固定キー定義").ToString) = "") Then
                             ' The nested instance shares settings and the customer row, but its
                             ' count caches start empty, so any counts it needs are queried again.
-                            Dim AutoSend As New clsFixedKey
+                            Dim oFixedKey As New clsFixedKey
                             Try
-                                AutoSend.cLog = Me.cLog
-                                AutoSend.cIniString = cIniString
-                                AutoSend.cSendData = cSendData
-                                AutoSend.CustRow = Me.CustRow
+                                oFixedKey.cLog = Me.cLog
+                                oFixedKey.cIniString = cIniString
+                                oFixedKey.cSendData = cSendData
+                                oFixedKey.CustRow = Me.CustRow
                                 ' The nested ReplaceKey runs the full replacement, so a free
                                 ' definition may itself contain fixed keys and master keys; its
                                 ' free keys stay as they are, so a definition naming itself ends.
-                                strFixedKeyDefine = AutoSend.ReplaceKey(dRow("固定キー定義").ToString, , True)
+                                strFixedKeyDefine = oFixedKey.ReplaceKey(dRow("固定キー定義").ToString, , True)
                             Catch ex As Exception
                                 ' A failure inside the nested replacement is only logged, and the
                                 ' key is then left unreplaced.
                                 cLog.WriteLog("【GetFixedKeyMast】" & ex.Message.ToString)
                             Finally
-                                AutoSend.Dispose()
+                                oFixedKey.Dispose()
                             End Try
                         End If
                 End Select

@@ -136,8 +136,8 @@ Partial Public Class clsMailCreate
         Dim ErrCnt2 As Integer = 0     '一部抽出送信失敗Cnt
         Dim DataErrCnt1 As Integer = 0     'データ更新（帯）失敗Cnt
         Dim DataErrCnt2 As Integer = 0     'データ更新（１部）失敗Cnt
-        Dim NCPerCoCnt1 As Integer = 0      '送信データ無し（帯）Cnt
-        Dim NCPerCoCnt2 As Integer = 0      '送信データ無し（一部）Cnt
+        Dim NoSendCnt1 As Integer = 0      '送信データ無し（帯）Cnt
+        Dim NoSendCnt2 As Integer = 0      '送信データ無し（一部）Cnt
 
         Try
             '詳細表示に返す結果一覧
@@ -216,7 +216,7 @@ Partial Public Class clsMailCreate
                                 ErrCnt1 += 1
                                 ResultTb.Rows.Add(CInt(row("顧客番号").ToString()), row("氏名").ToString(), 1, 2)
                             Case clsMailCreate.ErrLevel.NoSend
-                                NCPerCoCnt1 += 1
+                                NoSendCnt1 += 1
                                 ResultTb.Rows.Add(CInt(row("顧客番号").ToString()), row("氏名").ToString(), 1, 3)
                             ' PcOnly and PhOnly add no ResultTb row, so these customers do not
                             ' appear in SendResultCust.txt.
@@ -258,7 +258,7 @@ Partial Public Class clsMailCreate
                                 ErrCnt2 += 1
                                 ResultTb.Rows.Add(CInt(row("顧客番号").ToString()), row("氏名").ToString(), 2, 2)
                             Case clsMailCreate.ErrLevel.NoSend
-                                NCPerCoCnt2 += 1
+                                NoSendCnt2 += 1
                                 ResultTb.Rows.Add(CInt(row("顧客番号").ToString()), row("氏名").ToString(), 2, 3)
                             Case clsMailCreate.ErrLevel.PcOnly
                                 SuccessPcCnt2 += 1
@@ -293,13 +293,13 @@ Partial Public Class clsMailCreate
                     "[帯送信成功(携帯)：" & SuccessPhCnt1 & "]" & _
                     "[携帯のみ失敗：" & CELMAdrOnlyErrCnt1 & "]" & _
                     "[帯送信失敗：" & ErrCnt1 & "]" & _
-                    "[帯送信データ無：" & NCPerCoCnt1 & "]" & _
+                    "[帯送信データ無：" & NoSendCnt1 & "]" & _
                     "[帯データ更新エラー：" & DataErrCnt1 & "]" & _
                     "[変更送信成功(PC)：" & SuccessPcCnt2 & "]" & _
                     "[変更送信成功(携帯)：" & SuccessPhCnt2 & "]" & _
                     "[携帯のみ失敗：" & CELMAdrOnlyErrCnt2 & "]" & _
                     "[変更送信失敗：" & ErrCnt2 & "]" & _
-                    "[変更送信データ無：" & NCPerCoCnt2 & "]" & _
+                    "[変更送信データ無：" & NoSendCnt2 & "]" & _
                     "[変更データ更新エラー：" & DataErrCnt2 & "]")
             Using cLogS As New clsLog("SendResultSimple.txt", True)
                 ' ChrW(&H3000) is the full-width ideographic space, used to pad each label so the
@@ -310,13 +310,13 @@ Partial Public Class clsMailCreate
                 cLogS.WriteResult("[帯送信成功(携帯)" & ChrW(&H3000) & ChrW(&H3000) & "：" & SuccessPhCnt1 & "]", False)
                 cLogS.WriteResult("[携帯のみ失敗" & ChrW(&H3000) & ChrW(&H3000) & ChrW(&H3000) & ChrW(&H3000) & "：" & CELMAdrOnlyErrCnt1 & "]", False)
                 cLogS.WriteResult("[帯送信失敗" & ChrW(&H3000) & ChrW(&H3000) & ChrW(&H3000) & ChrW(&H3000) & ChrW(&H3000) & "：" & ErrCnt1 & "]", False)
-                cLogS.WriteResult("[帯送信データ無" & ChrW(&H3000) & ChrW(&H3000) & ChrW(&H3000) & "：" & NCPerCoCnt1 & "]", False)
+                cLogS.WriteResult("[帯送信データ無" & ChrW(&H3000) & ChrW(&H3000) & ChrW(&H3000) & "：" & NoSendCnt1 & "]", False)
                 cLogS.WriteResult("[帯データ更新エラー" & ChrW(&H3000) & "：" & DataErrCnt1 & "]", False)
                 cLogS.WriteResult("[変更送信成功(PC)" & ChrW(&H3000) & ChrW(&H3000) & "：" & SuccessPcCnt2 & "]", False)
                 cLogS.WriteResult("[変更送信成功(携帯)" & ChrW(&H3000) & "：" & SuccessPhCnt2 & "]", False)
                 cLogS.WriteResult("[携帯のみ失敗" & ChrW(&H3000) & ChrW(&H3000) & ChrW(&H3000) & ChrW(&H3000) & "：" & CELMAdrOnlyErrCnt2 & "]", False)
                 cLogS.WriteResult("[変更送信失敗" & ChrW(&H3000) & ChrW(&H3000) & ChrW(&H3000) & ChrW(&H3000) & "：" & ErrCnt2 & "]", False)
-                cLogS.WriteResult("[変更送信データ無" & ChrW(&H3000) & ChrW(&H3000) & "：" & NCPerCoCnt2 & "]", False)
+                cLogS.WriteResult("[変更送信データ無" & ChrW(&H3000) & ChrW(&H3000) & "：" & NoSendCnt2 & "]", False)
                 cLogS.WriteResult("[変更データ更新エラー：" & DataErrCnt2 & "]", False)
             End Using
 
