@@ -521,12 +521,8 @@ Partial Public Class clsMailCreate
     ''' <param name="word">半角カナを全角カナに変換する文字列</param>
     ''' <returns>string</returns>
     Private Function ReplacingProhibitionWord(ByRef word As String) As String
-        Dim replaceWord As String = String.Empty
-
         'メールに乗らない文字の置換
-        replaceWord = Regex.Replace(word, "[\uFF61-\uFF9F]+", AddressOf HarfKanaReplacer)
-
-        Return replaceWord
+        Return Regex.Replace(word, "[\uFF61-\uFF9F]+", AddressOf HarfKanaReplacer)
     End Function
 
     ''半角カナを全角カナに変換
@@ -534,9 +530,7 @@ Partial Public Class clsMailCreate
     ''' <param name="m">変換対象となる文字</param>
     ''' <returns>半角カタカナを全角カタカナに変換した文字列を返す</returns>
     Private Function HarfKanaReplacer(ByVal m As Match) As String
-        Dim val As String = m.ToString
-        val = StrConv(val, VbStrConv.Wide)
-        Return val
+        Return StrConv(m.ToString, VbStrConv.Wide)
     End Function
 
 #End Region
@@ -679,14 +673,12 @@ Partial Public Class clsMailCreate
     ''' </summary>
     Private Function RePlaceDaedFixedKey(ByVal buf As String) As String
 
-        Dim Rtn As String
         Dim intNum As Integer
 
         If GetFixedKeyFromText(buf) Then
             'キーワードが残っていれば対象数分置換で廃除
-            Rtn = ""
             For intNum = 0 To UBound(m_MatchKey)
-                buf = Replace(buf, m_MatchKey(intNum), Rtn)
+                buf = Replace(buf, m_MatchKey(intNum), "")
             Next
         End If
 

@@ -12,7 +12,6 @@ Partial Public Class clsMailCreate
     Implements IDisposable
 
     Private Function GetRoad(ByRef Dt As DataTable, ByVal No As Integer) As String
-        Dim strRet As String
         Dim strTemp As String
         Dim strRoadDir As String = ""
         Dim strRoadHaba As String = ""
@@ -47,8 +46,7 @@ Partial Public Class clsMailCreate
 
         strTemp = strRoadDir & strRoadHaba & strRoadSyu & strRoadPos & strRoadMen
         ' "---" is shown when every part is empty.
-        strRet = IIf(strTemp <> "", strTemp, "---").ToString
-        Return strRet
+        Return IIf(strTemp <> "", strTemp, "---").ToString
     End Function
 
 
@@ -131,8 +129,7 @@ Partial Public Class clsMailCreate
     Private Function DetailPageFolder(ByVal BukkenNo As Long) As String
         ' Integer division puts 5000 listings in each folder, e.g. 12345 gives "2" and 4999 gives
         ' "0".
-        Dim strRet As String = CStr(BukkenNo \ 5000)
-        Return strRet
+        Return CStr(BukkenNo \ 5000)
     End Function
 
 
@@ -152,8 +149,7 @@ Partial Public Class clsMailCreate
     Private Function ConvTuboMenseki(ByVal strMenseki As String) As String
         ' 1 ㎡ is 0.3025 tsubo, e.g. "100" gives 30.25. Non-numeric input goes through Val as 0 and
         ' returns "0".
-        Dim strRet As String = VBVarOmit(Val(strMenseki) * 0.3025F, 2)
-        Return strRet
+        Return VBVarOmit(Val(strMenseki) * FUJITUBO, 2)
     End Function
 
 
