@@ -106,7 +106,7 @@ Partial Public Class clsMailCreate
 
                             ' The HTML body is built only when MailSendType is 1. Otherwise an
                             ' empty HTML body is passed to MailSend.
-                            If cIniString.Config.MailSendType = 1 Then
+                            If cIniString.Config.MailSendType = SENDMAIL_HTML.TYPE_HTML Then
 
                                 ExpTextHTMLPc = ReadTemplate(CustRow, Dt1, SENDMAIL_TYPE.TYPE_PC, SENDMAIL_HTML.TYPE_HTML, 0)
 
@@ -152,7 +152,7 @@ Partial Public Class clsMailCreate
 
 
 
-                        If cIniString.Config.MailSendType = 1 Then
+                        If cIniString.Config.MailSendType = SENDMAIL_HTML.TYPE_HTML Then
 
                             If cIniString.Config.CustHopeIn = 1 Then
 
@@ -263,7 +263,7 @@ Partial Public Class clsMailCreate
                                 LblBuilder = cHinagata.Hinagatas.ExpSeiyaku.Trim
                                 '///// テンプレート置換処理 //////
                                 JoinFunePc(cHinagata.Hinagatas.ExpSeiyakuPos) = LblBuilder & ReadTemplate(CustRow, Dt3, SENDMAIL_TYPE.TYPE_PC, SENDMAIL_HTML.TYPE_TEXT, SENDMAIL_CATEGORY.CATEGORY_SEIYAKU)
-                                If cIniString.Config.MailSendType = 1 Then
+                                If cIniString.Config.MailSendType = SENDMAIL_HTML.TYPE_HTML Then
                                     LblBuilderHtml = cHinagata.Hinagatas.ExpSeiyaku.Replace(vbCrLf, vbCrLf & "<br>" & vbCrLf)
                                     ' Each HTML block starts with a line break so that it begins
                                     ' on its own line in the source.
@@ -279,7 +279,7 @@ Partial Public Class clsMailCreate
                                 LblBuilder = cHinagata.Hinagatas.ExpSyoudan.Trim
                                 '///// テンプレート置換処理 //////
                                 JoinFunePc(cHinagata.Hinagatas.ExpSyoudanPos) = LblBuilder & ReadTemplate(CustRow, Dt4, SENDMAIL_TYPE.TYPE_PC, SENDMAIL_HTML.TYPE_TEXT, SENDMAIL_CATEGORY.CATEGORY_SYOUDAN)
-                                If cIniString.Config.MailSendType = 1 Then
+                                If cIniString.Config.MailSendType = SENDMAIL_HTML.TYPE_HTML Then
                                     LblBuilderHtml = cHinagata.Hinagatas.ExpSyoudan.Replace(vbCrLf, vbCrLf & "<br>" & vbCrLf)
                                     JoinFuneHtml(cHinagata.Hinagatas.ExpSyoudanPos) = vbCrLf & LblBuilderHtml & vbCrLf & ReadTemplate(CustRow, Dt4, SENDMAIL_TYPE.TYPE_PC, SENDMAIL_HTML.TYPE_HTML, SENDMAIL_CATEGORY.CATEGORY_SYOUDAN)
                                 End If
@@ -293,7 +293,7 @@ Partial Public Class clsMailCreate
                                 LblBuilder = cHinagata.Hinagatas.ExpUridome.Trim
                                 '///// テンプレート置換処理 //////
                                 JoinFunePc(cHinagata.Hinagatas.ExpUridomePos) = LblBuilder & ReadTemplate(CustRow, Dt5, SENDMAIL_TYPE.TYPE_PC, SENDMAIL_HTML.TYPE_TEXT, SENDMAIL_CATEGORY.CATEGORY_URIDOME)
-                                If cIniString.Config.MailSendType = 1 Then
+                                If cIniString.Config.MailSendType = SENDMAIL_HTML.TYPE_HTML Then
                                     LblBuilderHtml = cHinagata.Hinagatas.ExpUridome.Replace(vbCrLf, vbCrLf & "<br>" & vbCrLf)
                                     JoinFuneHtml(cHinagata.Hinagatas.ExpUridomePos) = vbCrLf & LblBuilderHtml & vbCrLf & ReadTemplate(CustRow, Dt5, SENDMAIL_TYPE.TYPE_PC, SENDMAIL_HTML.TYPE_HTML, SENDMAIL_CATEGORY.CATEGORY_URIDOME)
                                 End If
@@ -307,7 +307,7 @@ Partial Public Class clsMailCreate
                                 LblBuilder = cHinagata.Hinagatas.ExpKakakuHenkou.Trim
                                 '///// テンプレート置換処理 //////
                                 JoinFunePc(cHinagata.Hinagatas.ExpKakakuHenkouPos) = LblBuilder & ReadTemplate(CustRow, Dt6, SENDMAIL_TYPE.TYPE_PC, SENDMAIL_HTML.TYPE_TEXT, SENDMAIL_CATEGORY.CATEGORY_KAKAKU_HENKOU)
-                                If cIniString.Config.MailSendType = 1 Then
+                                If cIniString.Config.MailSendType = SENDMAIL_HTML.TYPE_HTML Then
                                     LblBuilderHtml = cHinagata.Hinagatas.ExpKakakuHenkou.Replace(vbCrLf, vbCrLf & "<br>" & vbCrLf)
                                     JoinFuneHtml(cHinagata.Hinagatas.ExpKakakuHenkouPos) = vbCrLf & LblBuilderHtml & vbCrLf & ReadTemplate(CustRow, Dt6, SENDMAIL_TYPE.TYPE_PC, SENDMAIL_HTML.TYPE_HTML, SENDMAIL_CATEGORY.CATEGORY_KAKAKU_HENKOU)
                                 End If
@@ -325,7 +325,7 @@ Partial Public Class clsMailCreate
                                     ' ExpSeiyakuPos 2 meet the slot condition.
                                     If cHinagata.Hinagatas.ExpUridomePos = cHinagata.Hinagatas.ExpSeiyakuPos - 1 And cHinagata.Hinagatas.ExpSeiyaku.Trim = "" And cHinagata.Hinagatas.ExpUridome.Trim <> "" Then
                                         JoinFunePc(cHinagata.Hinagatas.ExpSeiyakuPos) = cHinagata.Hinagatas.ExpUridome.Trim & JoinFunePc(cHinagata.Hinagatas.ExpSeiyakuPos)
-                                        If cIniString.Config.MailSendType = 1 Then
+                                        If cIniString.Config.MailSendType = SENDMAIL_HTML.TYPE_HTML Then
                                             JoinFuneHtml(cHinagata.Hinagatas.ExpSeiyakuPos) = vbCrLf & cHinagata.Hinagatas.ExpUridome.Replace(vbCrLf, vbCrLf & "<br>" & vbCrLf) & vbCrLf & ReadTemplate(CustRow, Dt3, SENDMAIL_TYPE.TYPE_PC, SENDMAIL_HTML.TYPE_HTML, SENDMAIL_CATEGORY.CATEGORY_SEIYAKU)
                                         End If
                                     End If
@@ -336,7 +336,7 @@ Partial Public Class clsMailCreate
                                 ' and the 売止め label is blank.
                                 If cHinagata.Hinagatas.ExpSeiyakuPos = cHinagata.Hinagatas.ExpUridomePos - 1 And cHinagata.Hinagatas.ExpUridome.Trim = "" And cHinagata.Hinagatas.ExpSeiyaku.Trim <> "" Then
                                     JoinFunePc(cHinagata.Hinagatas.ExpUridomePos) = cHinagata.Hinagatas.ExpSeiyaku.Trim & JoinFunePc(cHinagata.Hinagatas.ExpUridomePos)
-                                    If cIniString.Config.MailSendType = 1 Then
+                                    If cIniString.Config.MailSendType = SENDMAIL_HTML.TYPE_HTML Then
                                         JoinFuneHtml(cHinagata.Hinagatas.ExpUridomePos) = vbCrLf & cHinagata.Hinagatas.ExpSeiyaku.Replace(vbCrLf, vbCrLf & "<br>" & vbCrLf) & vbCrLf & ReadTemplate(CustRow, Dt5, SENDMAIL_TYPE.TYPE_PC, SENDMAIL_HTML.TYPE_HTML, SENDMAIL_CATEGORY.CATEGORY_URIDOME)
                                     End If
                                 End If
@@ -352,7 +352,7 @@ Partial Public Class clsMailCreate
                             MailExpTextPc &= JoinFunePc(i)
                         Next
 
-                        If cIniString.Config.MailSendType = 1 Then
+                        If cIniString.Config.MailSendType = SENDMAIL_HTML.TYPE_HTML Then
                             ' The first non-empty HTML block is preceded only by a line break;
                             ' each later block is separated by "<br><br>". Nothing compares equal
                             ' to "" here, so unused slots are skipped.
@@ -472,7 +472,7 @@ Partial Public Class clsMailCreate
                             ExpTextKibou = ""
                         End If
 
-                        If cIniString.Config.MailSendType = 1 Then
+                        If cIniString.Config.MailSendType = SENDMAIL_HTML.TYPE_HTML Then
 
                             If cIniString.Config.CustHopeIn = 1 Then
 

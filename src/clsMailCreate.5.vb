@@ -184,10 +184,10 @@ Partial Public Class clsMailCreate
                     Select Case m_MatchKey(i)
                         Case FIXED_KEY_SYOUSAI_LINK
                             If MailType = MAIL_SEND_CUSTOMER Then
-                                ' Detail links appear only for mail categories 0, 2 and 4, and
-                                ' only for listings published to the home page. Option 2 also
+                                ' Detail links appear only for the normal mail and the 商談中 and
+                                ' 価格変更 notices, and only for listings published to the home page. Option 2 also
                                 ' needs ATTESTMODE_DENNAI; options 0 and 1 always pass.
-                                If (((MailCategory = 0) Or (MailCategory = 2) Or (MailCategory = 4)) And CBool(.Item("HP公開"))) Then
+                                If (((MailCategory = 0) Or (MailCategory = SENDMAIL_CATEGORY.CATEGORY_SYOUDAN) Or (MailCategory = SENDMAIL_CATEGORY.CATEGORY_KAKAKU_HENKOU)) And CBool(.Item("HP公開"))) Then
                                     If (CInt(.Item("公開オプション")) = 2 And cIniString.Config.AttestMode = ATTESTMODE_DENNAI) _
                                         Or CInt(.Item("公開オプション")) <= 1 Then
                                         Dim strSyouSaiFolder As String
@@ -229,7 +229,7 @@ Partial Public Class clsMailCreate
                             Else
                                 ' Station list mails always get a table cell, either the link or a
                                 ' full-width space, so each row keeps the same number of columns.
-                                If (((MailCategory = 0) Or (MailCategory = 2) Or (MailCategory = 4)) And CBool(.Item("HP公開"))) Then
+                                If (((MailCategory = 0) Or (MailCategory = SENDMAIL_CATEGORY.CATEGORY_SYOUDAN) Or (MailCategory = SENDMAIL_CATEGORY.CATEGORY_KAKAKU_HENKOU)) And CBool(.Item("HP公開"))) Then
                                     If (CInt(.Item("公開オプション")) = 2 And cIniString.Config.AttestMode = ATTESTMODE_DENNAI) _
                                         Or CInt(.Item("公開オプション")) <= 1 Then
                                         Dim strSyouSaiFolder As String
@@ -251,7 +251,7 @@ Partial Public Class clsMailCreate
                             End If
 
                         Case FIXED_KEY_SYOUSAI_HEADER
-                            If (((MailCategory = 0) Or (MailCategory = 2) Or (MailCategory = 4)) And CBool(.Item("HP公開"))) Then
+                            If (((MailCategory = 0) Or (MailCategory = SENDMAIL_CATEGORY.CATEGORY_SYOUDAN) Or (MailCategory = SENDMAIL_CATEGORY.CATEGORY_KAKAKU_HENKOU)) And CBool(.Item("HP公開"))) Then
                                 If (CInt(.Item("公開オプション")) = 2 And cIniString.Config.AttestMode = ATTESTMODE_DENNAI) _
                                  Or CInt(.Item("公開オプション")) <= 1 Then
                                     If MailType = MAIL_SEND_CUSTOMER Then
@@ -273,7 +273,7 @@ Partial Public Class clsMailCreate
                         Case FIXED_KEY_DYN_LINK
                             If MailType = MAIL_SEND_CUSTOMER Then
 
-                                If (((MailCategory = 0) Or (MailCategory = 2) Or (MailCategory = 4)) And CBool(.Item("HP公開"))) Then
+                                If (((MailCategory = 0) Or (MailCategory = SENDMAIL_CATEGORY.CATEGORY_SYOUDAN) Or (MailCategory = SENDMAIL_CATEGORY.CATEGORY_KAKAKU_HENKOU)) And CBool(.Item("HP公開"))) Then
                                     ' The dynamic-page link allows option 0, and option 2 only
                                     ' when AccountShow is set; option 1 never gets this link.
                                     ' Mobile customer mails get no link from this branch.
@@ -287,7 +287,7 @@ Partial Public Class clsMailCreate
                                     End If
                                 End If
                             Else
-                                If (((MailCategory = 0) Or (MailCategory = 2) Or (MailCategory = 4)) And CBool(.Item("HP公開"))) Then
+                                If (((MailCategory = 0) Or (MailCategory = SENDMAIL_CATEGORY.CATEGORY_SYOUDAN) Or (MailCategory = SENDMAIL_CATEGORY.CATEGORY_KAKAKU_HENKOU)) And CBool(.Item("HP公開"))) Then
                                     If (CInt(.Item("公開オプション")) = 2 And cIniString.Dyn.AccountShow) _
                                         Or CInt(.Item("公開オプション")) = 0 Then
                                         strDetail = "<TD align=""middle""><FONT size=""2""><A href=""" & cIniString.Dyn.PC_Detail & .Item("物件番号").ToString & """ target=""_blank"">詳細</A></FONT></TD>"
@@ -300,7 +300,7 @@ Partial Public Class clsMailCreate
                             End If
 
                         Case FIXED_KEY_DYN_HEADER
-                            If (((MailCategory = 0) Or (MailCategory = 2) Or (MailCategory = 4)) And CBool(.Item("HP公開"))) Then
+                            If (((MailCategory = 0) Or (MailCategory = SENDMAIL_CATEGORY.CATEGORY_SYOUDAN) Or (MailCategory = SENDMAIL_CATEGORY.CATEGORY_KAKAKU_HENKOU)) And CBool(.Item("HP公開"))) Then
                                 If (CInt(.Item("公開オプション")) = 2 And cIniString.Dyn.AccountShow) Or CInt(.Item("公開オプション")) = 0 Then
                                     If MailType = MAIL_SEND_CUSTOMER Then
                                         strDetail = "詳細 : "
@@ -310,7 +310,7 @@ Partial Public Class clsMailCreate
                             '2015/01/02 add-st
                         Case FIXED_KEY_SMF_LINK
                             If MailType = MAIL_SEND_CUSTOMER Then
-                                If (((MailCategory = 0) Or (MailCategory = 2) Or (MailCategory = 4)) And CBool(.Item("HP公開"))) Then
+                                If (((MailCategory = 0) Or (MailCategory = SENDMAIL_CATEGORY.CATEGORY_SYOUDAN) Or (MailCategory = SENDMAIL_CATEGORY.CATEGORY_KAKAKU_HENKOU)) And CBool(.Item("HP公開"))) Then
                                     If (CInt(.Item("公開オプション")) = 2 And cIniString.Dyn.AccountShow) Or CInt(.Item("公開オプション")) = 0 Then
                                         ' Same publishing rule as the dynamic-page link, with the
                                         ' SMF_Detail base address instead.
@@ -318,7 +318,7 @@ Partial Public Class clsMailCreate
                                     End If
                                 End If
                             Else
-                                If (((MailCategory = 0) Or (MailCategory = 2) Or (MailCategory = 4)) And CBool(.Item("HP公開"))) Then
+                                If (((MailCategory = 0) Or (MailCategory = SENDMAIL_CATEGORY.CATEGORY_SYOUDAN) Or (MailCategory = SENDMAIL_CATEGORY.CATEGORY_KAKAKU_HENKOU)) And CBool(.Item("HP公開"))) Then
                                     If (CInt(.Item("公開オプション")) = 2 And cIniString.Dyn.AccountShow) _
                                         Or CInt(.Item("公開オプション")) = 0 Then
                                         strDetail = "<TD align=""middle""><FONT size=""2""><A href=""" & cIniString.Dyn.SMF_Detail & .Item("物件番号").ToString & """ target=""_blank"">詳細</A></FONT></TD>"
@@ -331,7 +331,7 @@ Partial Public Class clsMailCreate
                             End If
 
                         Case FIXED_KEY_SMF_HEADER
-                            If (((MailCategory = 0) Or (MailCategory = 2) Or (MailCategory = 4)) And CBool(.Item("HP公開"))) Then
+                            If (((MailCategory = 0) Or (MailCategory = SENDMAIL_CATEGORY.CATEGORY_SYOUDAN) Or (MailCategory = SENDMAIL_CATEGORY.CATEGORY_KAKAKU_HENKOU)) And CBool(.Item("HP公開"))) Then
                                 If (CInt(.Item("公開オプション")) = 2 And cIniString.Dyn.AccountShow) Or CInt(.Item("公開オプション")) = 0 Then
                                     If MailType = MAIL_SEND_CUSTOMER Then
                                         strDetail = "スマートフォン : "
