@@ -185,8 +185,9 @@ Partial Public Class clsMailCreate
                         Case FIXED_KEY_SYOUSAI_LINK
                             If MailType = MAIL_SEND_CUSTOMER Then
                                 ' Detail links appear only for the normal mail and the 商談中 and
-                                ' 価格変更 notices, and only for listings published to the home page. Option 2 also
-                                ' needs ATTESTMODE_DENNAI; options 0 and 1 always pass.
+                                ' 価格変更 notices, and only for listings published to the home
+                                ' page. Option 2 also needs ATTESTMODE_DENNAI; options 0 and 1
+                                ' always pass.
                                 If (((MailCategory = 0) Or (MailCategory = SENDMAIL_CATEGORY.CATEGORY_SYOUDAN) Or (MailCategory = SENDMAIL_CATEGORY.CATEGORY_KAKAKU_HENKOU)) And CBool(.Item("HP公開"))) Then
                                     If (CInt(.Item("公開オプション")) = 2 And cIniString.Config.AttestMode = ATTESTMODE_DENNAI) _
                                         Or CInt(.Item("公開オプション")) <= 1 Then
